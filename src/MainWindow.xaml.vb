@@ -358,6 +358,8 @@ Public Class MainWindow
                 Dim blnBack As Boolean = (StrIn.Split(CChar(vbBack))(0) = "Back")
                 Dim String2 As String = StrIn.Split(CChar(vbBack))(1)
                 m_DataTable = JsonConvert.DeserializeObject(Of DataTable)(String2)
+                ' The JSON holds no table name, so the saved one is set again for the next Save.
+                m_DataTable.TableName = StrIn.Split(CChar(vbBack))(0)
                 SetItemsSource()
                 txtShowProcessing.Text = "Idle"
                 If blnBack Then
@@ -378,8 +380,8 @@ Public Class MainWindow
             ' keep only the unhandled items.
             RemoveHandledItems()
             Dim str As String = JsonConvert.SerializeObject(m_DataTable)
-            ' The table name is "Front" or "Back" (set in InitiateTable). vbBack separates it from
-            ' the JSON so that mnuReload_Click can split the text on that character.
+            ' The table name is "Front" or "Back" (set in InitiateTable or mnuReload_Click). vbBack
+            ' separates it from the JSON so that mnuReload_Click can split the text on that character.
             str = m_DataTable.TableName & vbBack & str
             Dim objSaveFile As New SaveFileDialog
             objSaveFile.InitialDirectory = clsSettings.SaveFolder
