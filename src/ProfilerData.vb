@@ -40,7 +40,6 @@ Namespace Global.ProfilerData
 
     Public Sub New()
       WorkerReportsProgress = True
-      WorkerSupportsCancellation = True
     End Sub
 
     ''' <summary>
@@ -62,10 +61,6 @@ Namespace Global.ProfilerData
             reader = XmlReader.Create(fs)
         reader.MoveToContent()
         While Not reader.EOF
-          If CancellationPending Then
-            e.Cancel = True
-            Exit While
-          End If
           If reader.NodeType <> XmlNodeType.Element OrElse reader.Name <> "DVD" Then
             reader.Read()
             Continue While
@@ -91,7 +86,7 @@ Namespace Global.ProfilerData
         End While
       End Using
 
-      If Not e.Cancel AndAlso lastPercent <> 100 Then ReportProgress(100)
+      If lastPercent <> 100 Then ReportProgress(100)
       ProfilerDictionary = dict
       TitleList = dict.Values.Select(Function(x) New TitleID With {.Title = x.Title, .ID = x.ID}).ToArray
     End Sub

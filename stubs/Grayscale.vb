@@ -42,7 +42,7 @@ Namespace Global.Accord.Imaging.Filters
         For x = 0 To width - 1
           ' 32bpp ARGB is stored as B, G, R, A in memory.
           Dim s = y * srcData.Stride + x * 4
-          dst(y * dstData.Stride + x) = CByte(Math.Min(255, m_Red * src(s + 2) + m_Green * src(s + 1) + m_Blue * src(s)))
+          dst(y * dstData.Stride + x) = CByte(m_Red * src(s + 2) + m_Green * src(s + 1) + m_Blue * src(s))
         Next
       Next
       Marshal.Copy(dst, 0, dstData.Scan0, dst.Length)
