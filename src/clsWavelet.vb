@@ -46,7 +46,7 @@ Public Class clsWavelet
                                             ' count toward progress.
                                             If Not IO.File.Exists(ImageFile) Then Return
 
-                                            Dim val = ComputeWaveletSharpness(ImageFile) * 1000
+                                            Dim val = ComputeSharpness(ImageFile)
 
                                             ' The ID is the file name minus its 5-character
                                             ' suffix, so "123f.jpg" gives "123".
@@ -83,6 +83,13 @@ Public Class clsWavelet
 
     Return lstData
 
+  End Function
+
+  ''' <summary>
+  ''' The score of one image. clsLaplacian gives its own.
+  ''' </summary>
+  Protected Overridable Function ComputeSharpness(file As String) As Double
+    Return ComputeWaveletSharpness(file) * 1000
   End Function
 
   ''' <summary>

@@ -82,10 +82,11 @@ Public Class BlurTests
     Assert.Equal({"1", "Title 1", "1"}, {back(0).ID, back(0).Title, CStr(back(0).CollNr)})
   End Sub
 
-  <Theory>
-  <InlineData(gcWavelet)>
-  <InlineData(gcLaplacian)>
-  Public Sub GetBlur_RaisesCheckedEvery20AndEmptiesOnAbort(BlurFunction As String)
+  ''' <summary>
+  ''' The scan is clsWavelet's for both methods.
+  ''' </summary>
+  <Fact>
+  Public Sub GetBlur_RaisesCheckedEvery20AndEmptiesOnAbort()
     SaveCover("0f.jpg", False)
     Dim IDs = Enumerable.Range(0, 20).Select(Function(i) CStr(i)).ToArray
     For Each id In IDs.Skip(1)
@@ -94,7 +95,7 @@ Public Class BlurTests
     AddProfiles(IDs)
     ' With one task the running count passes 20 exactly once.
     clsSettings.MaxTasks = 1
-    Dim objBlur = SelectBlur(BlurFunction)
+    Dim objBlur = SelectBlur(gcWavelet)
 
     Assert.Equal(20, objBlur.GetBlur(m_Folder, True).Count)
     Assert.Equal({20}, m_Counts)
