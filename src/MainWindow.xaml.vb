@@ -68,17 +68,19 @@ Public Class MainWindow
     Private Sub objData_RunWorkedCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs)
         Try
             ' The dictionary and list are taken even after a cancel. DataLoaded then enables
-            ' checking.
+            ' checking, except after a failed load, whose error is shown instead.
             g_Dict = g_objData.ProfilerDictionary
             g_List = g_objData.TitleList
-            If e.Cancelled Then
+            If e.Error IsNot Nothing Then
+                clsError.ShowError(e.Error)
+            ElseIf e.Cancelled Then
                 txtShowProcessing.Text = "Aborted!"
             Else
                 txtShowProcessing.Text = String.Format("{0} profiles loaded.", g_Dict.Count)
                 pbarLoad.Value = 100
             End If
             mnuMain.IsEnabled = True
-            DataLoaded()
+            If e.Error Is Nothing Then DataLoaded()
         Catch ex As Exception
             clsError.ShowError(ex)
         End Try
@@ -149,7 +151,6 @@ Public Class MainWindow
             Await Task.Run(Sub()
                                lBlur = objBlur.GetBlur(ImagePath, blnFront)
                            End Sub)
-            m_IsChecking = False
             pbarLoad.Value = pbarLoad.Maximum
             If Not g_Abort Then
                 Dim iNum As Integer = clsSettings.NumToShow
@@ -182,10 +183,13 @@ Public Class MainWindow
                 txtShowProcessing.Text = "Aborted!"
                 mnuSave.IsEnabled = False
             End If
-            mnuMain.IsEnabled = True
-            spOptions.IsEnabled = True
         Catch ex As Exception
             clsError.ShowError(ex)
+        Finally
+            ' The window is given back even when the check fails.
+            m_IsChecking = False
+            mnuMain.IsEnabled = True
+            spOptions.IsEnabled = True
         End Try
     End Sub
     Private Sub objBlur_Checked(Count As Integer) Handles objLaplacian.Checked, objWavelet.Checked
