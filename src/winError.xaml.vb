@@ -59,10 +59,11 @@ Public Class winError
     Try
       Dim Mail = "support@mail.example"
       Dim Subject = $"Error in {txtProgram.Text}"
-      ' %0D%0A is a URL-encoded CRLF, which mailto bodies need for line breaks.
-      Dim Body = $"{txtProgram.Text} ver. {txtVersion.Text}%0D%0ATime: {txtTime.Text}%0D%0AOS: {txtOS.Text}%0D%0A%0D%0A{txtError.Text.Replace(vbCrLf, "%0D%0A")}"
+      ' The body is URL-encoded whole, so each CRLF becomes %0D%0A, which mailto bodies need for
+      ' line breaks. The error text holds bare LFs, since FilterErrorText split it on CR.
+      Dim Body = Uri.EscapeDataString($"{txtProgram.Text} ver. {txtVersion.Text}{vbCrLf}Time: {txtTime.Text}{vbCrLf}OS: {txtOS.Text}{vbCrLf}{vbCrLf}{txtError.Text.Replace(vbLf, vbCrLf)}")
 
-      Process.Start($"mailto:{Mail}?subject={Subject}&body={Body}")
+      Process.Start($"mailto:{Mail}?subject={Uri.EscapeDataString(Subject)}&body={Body}")
 
     Catch ex As Exception
       MessageBox.Show("Unable to create email")
