@@ -362,8 +362,8 @@ Public Class MainWindow
                 Dim blnBack As Boolean = (StrIn.Split(CChar(vbBack))(0) = "Back")
                 Dim String2 As String = StrIn.Split(CChar(vbBack))(1)
                 m_DataTable = JsonConvert.DeserializeObject(Of DataTable)(String2)
-                ' The JSON holds no table name, so the saved one is set again for the next Save.
-                m_DataTable.TableName = StrIn.Split(CChar(vbBack))(0)
+                ' The JSON holds no table name, so the saved side is set again for the next Save.
+                m_DataTable.TableName = If(blnBack, "Back", "Front")
                 SetItemsSource()
                 txtShowProcessing.Text = "Idle"
                 If blnBack Then
