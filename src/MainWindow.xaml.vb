@@ -197,7 +197,6 @@ Public Class MainWindow
         ' be touched on the UI thread.
         Me.Dispatcher.Invoke(Sub()
                                  Try
-                                     Dim ts As TimeSpan = Now - m_Started
                                      Dim txt As String = GetEstimated(Count, g_Dict.Count)
                                      txtShowProcessing.Text = String.Format("Checking {0} of {1}  {2}", Count, g_Dict.Count, txt)
                                      pbarLoad.Value = Count
@@ -216,8 +215,8 @@ Public Class MainWindow
                 ' Average seconds per item times the items left. For example, 20 done in 40 s out
                 ' of 100 gives 2 s × 80 = 160 s.
                 Dim span As TimeSpan = TimeSpan.FromSeconds(CInt((ts.TotalSeconds / Current) * (Total - Current)))
-                Dim arr As Date = Now + span
-                sResult = String.Format("Estimated remaining time {0}  (Completed {1}).", span, arr.ToLongTimeString)
+                Dim completion As Date = Now + span
+                sResult = String.Format("Estimated remaining time {0}  (Completed {1}).", span, completion.ToLongTimeString)
             End If
         Catch ex As Exception
             clsError.ShowError(ex)
@@ -332,8 +331,8 @@ Public Class MainWindow
             grdBlur.CommitEdit(DataGridEditingUnit.Row, True)
             ' Walk the rows from the end so that removing one does not shift the rows still to be
             ' visited.
-            For Int As Integer = m_DataTable.Rows.Count - 1 To 0 Step -1
-                Dim row As DataRow = m_DataTable.Rows(Int)
+            For iRow As Integer = m_DataTable.Rows.Count - 1 To 0 Step -1
+                Dim row As DataRow = m_DataTable.Rows(iRow)
                 If row.Item("Handled") = True Then
                     m_DataTable.Rows.Remove(row)
                 End If
@@ -360,8 +359,8 @@ Public Class MainWindow
                 ' Part 0 tells front from back, so this must stay in step with the layout written
                 ' in mnuSave_Click.
                 Dim blnBack As Boolean = (StrIn.Split(CChar(vbBack))(0) = "Back")
-                Dim String2 As String = StrIn.Split(CChar(vbBack))(1)
-                m_DataTable = JsonConvert.DeserializeObject(Of DataTable)(String2)
+                Dim strJson As String = StrIn.Split(CChar(vbBack))(1)
+                m_DataTable = JsonConvert.DeserializeObject(Of DataTable)(strJson)
                 ' The JSON holds no table name, so the saved side is set again for the next Save.
                 m_DataTable.TableName = If(blnBack, "Back", "Front")
                 SetItemsSource()
