@@ -45,7 +45,7 @@ Public Class MainWindow
                     ' A new ProData is created on each open, so the handlers are attached to that
                     ' instance.
                     AddHandler g_objData.ProgressChanged, AddressOf objData_ProgressChanged
-                    AddHandler g_objData.RunWorkerCompleted, AddressOf objData_RunWorkedCompleted
+                    AddHandler g_objData.RunWorkerCompleted, AddressOf objData_RunWorkerCompleted
                     txtShowProcessing.Text = "Loading the xml file"
                     pbarLoad.Value = 0
                     pbarLoad.Maximum = 100
@@ -65,7 +65,7 @@ Public Class MainWindow
             clsError.ShowError(ex)
         End Try
     End Sub
-    Private Sub objData_RunWorkedCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs)
+    Private Sub objData_RunWorkerCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs)
         Try
             ' The dictionary and list are taken even after a cancel. DataLoaded then enables
             ' checking, except after a failed load, whose error is shown instead.
