@@ -404,7 +404,7 @@ Public Class MainWindow
         Try
             Dim win As New winSettings
             If win.ShowDialog Then
-                If clsSettings.BlurFunction = "Laplacian" Then
+                If clsSettings.BlurFunction = gcLaplacian Then
                     objBlur = objLaplacian
                 Else
                     objBlur = objWavelet
@@ -452,7 +452,7 @@ Public Class MainWindow
                 Dim settings As New winSettings
                 settings.ShowDialog()
             End If
-            If clsSettings.BlurFunction = "Laplacian" Then
+            If clsSettings.BlurFunction = gcLaplacian Then
                 objBlur = objLaplacian
             Else
                 objBlur = objWavelet

@@ -59,9 +59,9 @@ Class winSettings
             clsSettings.MaxTasks = CInt(txtTasks.Text)
             ' IsChecked is Boolean?; anything but checked Laplacian stores Wavelet.
             If rbLaplacian.IsChecked Then
-                clsSettings.BlurFunction = "Laplacian"
+                clsSettings.BlurFunction = gcLaplacian
             Else
-                clsSettings.BlurFunction = "Wavelet"
+                clsSettings.BlurFunction = gcWavelet
             End If
 
             DialogResult = True
@@ -76,7 +76,7 @@ Class winSettings
             txtNumProfiles.Text = CStr(clsSettings.NumToShow)
             txtTasks.Text = clsSettings.MaxTasks.ToString
             ' Any stored value other than "Laplacian", including empty, selects Wavelet.
-            If clsSettings.BlurFunction = "Laplacian" Then
+            If clsSettings.BlurFunction = gcLaplacian Then
                 rbLaplacian.IsChecked = True
             Else
                 rbWavelet.IsChecked = True

@@ -26,7 +26,7 @@ Public Class BlurTests
   Private ReadOnly m_Counts As New List(Of Integer)
 
   Private Function SelectBlur(BlurFunction As String) As Object
-    If BlurFunction = "Laplacian" Then Return objLaplacian
+    If BlurFunction = gcLaplacian Then Return objLaplacian
     Return objWavelet
   End Function
 
