@@ -19,7 +19,7 @@ Public Class clsWavelet
   ''' </summary>
   Public Function GetBlur(ImagePath As String, Front As Boolean) As List(Of clsData)
 
-    Dim bgl As New ConcurrentBag(Of clsData)
+    Dim bagData As New ConcurrentBag(Of clsData)
     Dim lstData As New List(Of clsData)
 
     Try
@@ -39,30 +39,28 @@ Public Class clsWavelet
                                             If g_Abort Then Return
 
                                             Dim proFile As clsProfile = g_Dict.Values(index)
-                                            Dim file_id = $"{proFile.ID}{Suffix}"
-                                            Dim ImageFile = IO.Path.Combine(ImagePath, file_id)
+                                            Dim fileName = $"{proFile.ID}{Suffix}"
+                                            Dim ImageFile = IO.Path.Combine(ImagePath, fileName)
 
                                             ' An item with no image file is skipped and does not
                                             ' count toward progress.
                                             If Not IO.File.Exists(ImageFile) Then Return
 
-                                            Dim val = ComputeSharpness(ImageFile)
-
                                             ' The ID is the file name minus its 5-character
                                             ' suffix, so "123f.jpg" gives "123".
                                             Dim data As New clsData With {
-                                                .Name = file_id,
-                                                .Variance = val,
+                                                .Name = fileName,
+                                                .Variance = ComputeSharpness(ImageFile),
                                                 .Title = proFile.Title,
                                                 .ID = .Name.Substring(0, .Name.Length - 5),
                                                 .CollNr = proFile.CollectionNumber
                                               }
-                                            bgl.Add(data)
+                                            bagData.Add(data)
 
                                             ' This is raised on worker threads, so handlers must
                                             ' marshal to the UI thread. The count is approximate
                                             ' because other threads can add items in between.
-                                            If bgl.Count Mod 20 = 0 Then RaiseEvent Checked(bgl.Count)
+                                            If bagData.Count Mod 20 = 0 Then RaiseEvent Checked(bagData.Count)
 
                                           Catch ex As Exception
                                             ' An error on one image is reported and the loop
@@ -73,8 +71,8 @@ Public Class clsWavelet
                                         End Sub)
 
       ' After an abort, partial results are discarded so the caller gets an empty list.
-      If g_Abort Then bgl = New ConcurrentBag(Of clsData)
-      lstData = bgl.OrderBy(Function(x) x.Variance).ToList
+      If g_Abort Then bagData = New ConcurrentBag(Of clsData)
+      lstData = bagData.OrderBy(Function(x) x.Variance).ToList
 
     Catch ex As Exception
       clsError.ShowError(ex)
