@@ -20,8 +20,8 @@ Public Class clsLaplacian
         Dim rect = New System.Drawing.Rectangle(0, 0, grayBmp.Width, grayBmp.Height)
         Dim bitmapData = grayBmp.LockBits(rect, System.Drawing.Imaging.ImageLockMode.ReadOnly, System.Drawing.Imaging.PixelFormat.Format8bppIndexed)
         Dim stride = bitmapData.Stride
-        Dim p = New Byte(stride * grayBmp.Height - 1) {}
-        Marshal.Copy(bitmapData.Scan0, p, 0, p.Length)
+        Dim imageData = New Byte(stride * grayBmp.Height - 1) {}
+        Marshal.Copy(bitmapData.Scan0, imageData, 0, imageData.Length)
         grayBmp.UnlockBits(bitmapData)
 
         Dim sum, sumSquares As Double
@@ -29,7 +29,7 @@ Public Class clsLaplacian
         For y = 1 To grayBmp.Height - 2
           For x = 1 To grayBmp.Width - 2
             Dim i = y * stride + x
-            Dim lap = CInt(p(i - stride)) + p(i + stride) + p(i - 1) + p(i + 1) - 4 * p(i)
+            Dim lap = CInt(imageData(i - stride)) + imageData(i + stride) + imageData(i - 1) + imageData(i + 1) - 4 * imageData(i)
             sum += lap
             sumSquares += lap * lap
           Next
